@@ -54,7 +54,7 @@ Module Module1
             Dim pat = name.Split(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar,
                                  IO.Path.VolumeSeparatorChar).Last()
             If pat = name Then dir = "." Else dir = Left(name, name.Length - pat.Length)
-            Dim names = My.Computer.FileSystem.GetFiles(dir, FileIO.SearchOption.SearchTopLevelOnly, pat).ToArray()
+            Dim names = If(My.Computer.FileSystem.DirectoryExists(dir), My.Computer.FileSystem.GetFiles(dir, FileIO.SearchOption.SearchTopLevelOnly, pat).ToArray(), {})
             If names.Length = 0 Then
                 System.Console.WriteLine(name & ": " & My.Resources.FileNotFound)
                 pause = True
@@ -72,6 +72,7 @@ Module Module1
                     If New String(reader.ReadChars(4)) <> "FORM" Then
                         System.Console.WriteLine(file & " " & My.Resources.noAIF & vbCrLf)
                         pause = True
+                        reader.Close()
                         Continue For
                     End If
 
@@ -82,6 +83,7 @@ Module Module1
                     If New String(reader.ReadChars(4)) <> "AIFF" Then
                         System.Console.WriteLine(file & " " & My.Resources.noAIF & vbCrLf)
                         pause = True
+                        reader.Close()
                         Continue For
                     End If
 
@@ -112,11 +114,11 @@ Module Module1
                             Loop While FileIO.FileSystem.FileExists(filename)
                             Try
                                 My.Computer.FileSystem.WriteAllBytes(filename, data, append:=True)
+                                System.Console.WriteLine(My.Resources.extracted & ": " & filename & vbCrLf)
                             Catch ex As Exception
                                 System.Console.WriteLine(filename & ": " & My.Resources.Err & " (" & ex.Message & ")")
                                 pause = True
                             End Try
-                            System.Console.WriteLine(My.Resources.extracted & ": " & filename & vbCrLf)
                             Exit While
                         Else
                             ' Chunks are padded to an even length, so a chunk size of 5 skips 6
@@ -124,6 +126,7 @@ Module Module1
                             reader.BaseStream.Position += chunkSize + (chunkSize And 1)
                         End If
                     End While
+                    reader.Close()
                     If chunkName <> ".mid" Then
                         System.Console.WriteLine(file & ": " & My.Resources.noMIDI & vbCrLf)
                         pause = True
@@ -148,7 +151,7 @@ Module Module1
                 From i In binreader.ReadBytes(4)
                 Select i).Reverse.ToArray, 0)
         Else
-            Return binreader.ReadUInt32()
+            Return System.BitConverter.ToUInt32(binreader.ReadBytes(4), 0)
         End If
     End Function
 

@@ -89,6 +89,7 @@ Public Class ProgramTests
     <InlineData("en_US.UTF-8", "aifc.aif", "aifc.aif is not an aif(f) file", "Press any key")>
     <InlineData("en_US.UTF-8", "nomidi.aif", "nomidi.aif: no Midi chunk found", "Press any key")>
     <InlineData("en_US.UTF-8", "none.aif", "none.aif: File not found", "Press any key")>
+    <InlineData("en_US.UTF-8", "nodir/x.aif", "nodir/x.aif: File not found", "Press any key")>
     <InlineData("de_DE.UTF-8", "none.aif", "none.aif: Datei nicht gefunden", "Weiter mit")>
     Public Sub Errors_AreReportedBeforeWaitingForAKey(lang As String, name As String, message As String, pressAnyKey As String)
         IO.File.WriteAllText(IO.Path.Combine(Dir, "x.aif"), "no sound")
