@@ -96,20 +96,20 @@ Module Module1
                         If chunkName = ".mid" Then
                             Dim data = reader.ReadBytes(chunkSize)
                             Dim ext = IO.Path.GetExtension(file)
-                            Dim name_ As String
+                            Dim baseName As String
                             ' The comparison is case-sensitive, so "song.AIF" becomes
                             ' "song.AIF.mid".
                             If ext = ".aiff" Or ext = ".aif" Then
-                                name_ = IO.Path.Combine(IO.Path.GetDirectoryName(file), IO.Path.GetFileNameWithoutExtension(file))
+                                baseName = IO.Path.Combine(IO.Path.GetDirectoryName(file), IO.Path.GetFileNameWithoutExtension(file))
                             Else
-                                name_ = file
+                                baseName = file
                             End If
                             Dim i = 0
                             Dim filename As String
                             ' Yields "song.mid", then "song (1).mid" and so on, so no existing
                             ' file is overwritten.
                             Do
-                                filename = name_ & IIf(i = 0, "", " (" & i & ")") & ".mid"
+                                filename = baseName & IIf(i = 0, "", " (" & i & ")") & ".mid"
                                 i += 1
                             Loop While FileIO.FileSystem.FileExists(filename)
                             Try
