@@ -147,9 +147,7 @@ Module Module1
         ' AIFF stores integers big-endian, so on a little-endian host the four bytes are reversed
         ' before conversion.
         If littleEndian Then
-            Return System.BitConverter.ToUInt32((
-                From i In binreader.ReadBytes(4)
-                Select i).Reverse.ToArray, 0)
+            Return System.BitConverter.ToUInt32(binreader.ReadBytes(4).Reverse.ToArray, 0)
         Else
             Return System.BitConverter.ToUInt32(binreader.ReadBytes(4), 0)
         End If
