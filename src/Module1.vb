@@ -19,10 +19,10 @@ Module Module1
         "Dateinamen, die Leerzeichen oder Komma enthalten, sind so ""einzufassen""." & vbCrLf}
     Dim pause As Boolean = False
     ''' <summary>
-    ''' CBool(True) is -1 in VB, so negating it yields index 1 (German) and any other language
+    ''' True is -1 in VB, so negating it yields index 1 (German) and any other language
     ''' yields 0 (English).
     ''' </summary>
-    Dim currentLanguage = CShort(- CBool(System.Globalization.CultureInfo.CurrentCulture.TwoLetterISOLanguageName = "de"))
+    Dim currentLanguage = -(System.Globalization.CultureInfo.CurrentCulture.TwoLetterISOLanguageName = "de")
     ' little-endian (Intel) or big-endian (ARM) memory-architecture
     Dim littleEndian = BitConverter.IsLittleEndian
 
